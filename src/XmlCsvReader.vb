@@ -381,12 +381,10 @@ Public Class XmlCsvReader
     End Function
 
     Public Overrides Function GetAttribute(ByVal i As Integer) As String
-        SetupAttribute()
         Return Me.m_tokenValues.Item(i).ToString
     End Function
 
     Public Overrides Function GetAttribute(ByVal name As String) As String
-        Me.SetupAttribute()
         Return Me.m_tokenValues.Item(name).ToString
     End Function
 
