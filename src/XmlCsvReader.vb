@@ -337,11 +337,11 @@ Public Class XmlCsvReader
     End Sub
 
     Private Sub SetupAttribute()
+        If m_parentNode = "" Then m_parentNode = m_name
         m_nodeType = XmlNodeType.Attribute
 
         m_name = m_tokenValues.Keys(m_currentAttributeIndex)
         m_value = m_tokenValues.Item(m_currentAttributeIndex).ToString
-        If m_parentNode = "" Then m_parentNode = m_name
     End Sub
 
     Public Overrides Sub Close()
@@ -409,6 +409,7 @@ Public Class XmlCsvReader
         m_nodeType = XmlNodeType.Element
         m_name = m_parentNode
         m_parentNode = ""
+        m_depth = 1
         Return True
     End Function
 
