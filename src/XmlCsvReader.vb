@@ -35,6 +35,7 @@ Public Class XmlCsvReader
     Protected m_name As String = ""
     Protected m_nodeType As XmlNodeType = XmlNodeType.None
     Protected m_value As String = Nothing
+    Private m_nameTable As New System.Xml.NameTable
 
     ''' <summary>
     ''' Read looks up these names each time it builds a node, so set them before the first Read
@@ -73,7 +74,7 @@ Public Class XmlCsvReader
 
     Public Overrides ReadOnly Property Name() As String
         Get
-            Return m_name
+            Return m_nameTable.Add(m_name)
         End Get
     End Property
 
@@ -211,7 +212,7 @@ Public Class XmlCsvReader
 
     Public Overrides ReadOnly Property NameTable() As System.Xml.XmlNameTable
         Get
-            Throw New NotImplementedException
+            Return m_nameTable
         End Get
     End Property
 
@@ -351,6 +352,7 @@ Public Class XmlCsvReader
     End Sub
 
     Public Overrides Function MoveToFirstAttribute() As Boolean
+        If m_tokenValues.Count = 0 Then Return False
         m_currentAttributeIndex = 0
         Me.SetupAttribute()
         Return True
