@@ -1,5 +1,7 @@
 Public Class XmlCsvReaderTests
 
+    Private Const People As String = "name,age" & vbLf & "ann,30" & vbLf & "bob,41" & vbLf
+
     Private Shared Function Open(text As String, Optional hasHeaders As Boolean = False) As XmlCsvReader
         Dim path = System.IO.Path.GetTempFileName()
         File.WriteAllText(path, text)
@@ -69,7 +71,7 @@ Public Class XmlCsvReaderTests
 
     <Fact>
     Public Sub LooksUpFieldsWithoutMoving()
-        Dim r = Open("name,age" & vbLf & "ann,30" & vbLf, True)
+        Dim r = Open(People, True)
         r.Read() : r.Read()
         Assert.Equal(2, r.AttributeCount)
         Assert.Equal("ann", r(0))
@@ -105,13 +107,13 @@ Public Class XmlCsvReaderTests
     <Fact>
     Public Sub LoadsIntoXmlDocument()
         Dim doc As New XmlDocument()
-        doc.Load(Open("name,age" & vbLf & "ann,30" & vbLf & "bob,41" & vbLf, True))
+        doc.Load(Open(People, True))
         Assert.Equal("<csv><row name=""ann"" age=""30""></row><row name=""bob"" age=""41""></row></csv>", doc.OuterXml)
     End Sub
 
     <Fact>
     Public Sub QueriesXPathDocument()
-        Dim doc As New XPathDocument(Open("name,age" & vbLf & "ann,30" & vbLf & "bob,41" & vbLf, True))
+        Dim doc As New XPathDocument(Open(People, True))
         Assert.Equal("bob", CStr(doc.CreateNavigator().Evaluate("string(/csv/row[@age > 35]/@name)")))
     End Sub
 
