@@ -128,7 +128,7 @@ Public Class XmlCsvReader
 
     Default Public Overrides ReadOnly Property Item(ByVal name As String) As String
         Get
-            Return m_tokenValues.Item(name).ToString
+            Return m_tokenValues.Item(name)
         End Get
     End Property
 
@@ -146,9 +146,9 @@ Public Class XmlCsvReader
     Public Overrides ReadOnly Property HasValue() As Boolean
         Get
             If m_readState = System.Xml.ReadState.Interactive Then
-                ' Only attribute nodes carry a value. Element and EndElement nodes report no
-                ' value.
-                Return m_nodeType = XmlNodeType.Attribute
+                ' Only attribute nodes and their text carry a value. Element and EndElement
+                ' nodes report no value.
+                Return m_nodeType = XmlNodeType.Attribute OrElse m_nodeType = XmlNodeType.Text
             Else
                 Return False
             End If
@@ -225,7 +225,7 @@ Public Class XmlCsvReader
             ' as a data row.
             If m_hasColumnHeaders Then
                 line = m_fileStream.ReadLine
-                m_headerValues = line.Split(New Char() {","c})
+                m_headerValues = If(line, "").Split(New Char() {","c})
             End If
 
             SetupRootNode()
@@ -269,9 +269,9 @@ Public Class XmlCsvReader
             For i = 0 To linetokens.Length - 1
 
                 idxName = ""
-                If Me.m_hasColumnHeaders Then
+                If Me.m_hasColumnHeaders AndAlso i < m_headerValues.Length Then
                     ' Column names come from the header fields by position. Column i takes
-                    ' header field i.
+                    ' header field i; fields past the header's end take the generated name.
                     idxName = m_headerValues(i).ToString
                 Else
                     ' Create column name
@@ -387,7 +387,7 @@ Public Class XmlCsvReader
     End Function
 
     Public Overrides Function GetAttribute(ByVal name As String) As String
-        Return Me.m_tokenValues.Item(name).ToString
+        Return Me.m_tokenValues.Item(name)
     End Function
 
     Public Overrides Sub MoveToAttribute(ByVal i As Integer)
@@ -407,11 +407,13 @@ Public Class XmlCsvReader
     End Function
 
     Public Overrides Function MoveToElement() As Boolean
+        If m_nodeType <> XmlNodeType.Attribute AndAlso m_nodeType <> XmlNodeType.Text Then Return False
         Me.m_currentAttributeIndex = -1
         m_nodeType = XmlNodeType.Element
         m_name = m_parentNode
         m_parentNode = ""
         m_depth = 1
+        m_value = Nothing
         Return True
     End Function
 
@@ -439,7 +441,7 @@ Public Class XmlCsvReader
                 result.Append(QuoteChar)
                 ' The value is looked up by key, so a merged duplicate key appears as one
                 ' attribute.
-                result.Append(Me.m_tokenValues.Item(att.ToString).ToString)
+                result.Append(Security.SecurityElement.Escape(Me.m_tokenValues.Item(att.ToString).ToString))
                 result.Append(QuoteChar)
                 result.Append(" ")
             Next

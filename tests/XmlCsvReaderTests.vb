@@ -45,17 +45,18 @@ Public Class XmlCsvReaderTests
         r.Read()
         Assert.Equal("/csv@0", Nodes(r))
 
-        r = Open("a,a" & vbLf & "1,2" & vbLf, True)
+        r = Open("a,a" & vbLf & "1,2,3" & vbLf, True)
         r.Read() : r.Read()
-        Assert.Equal(1, r.AttributeCount)
+        Assert.Equal(2, r.AttributeCount)
         Assert.Equal("1,2", r("a"))
+        Assert.Equal("3", r("col2"))
     End Sub
 
     <Fact>
     Public Sub GivesCurrentRowAsXmlText()
-        Dim r = Open("a,b" & vbLf)
+        Dim r = Open("a,b""&<" & vbLf)
         r.Read() : r.Read()
-        Assert.Equal("<row col0=""a"" col1=""b"" />", r.ReadOuterXml())
+        Assert.Equal("<row col0=""a"" col1=""b&quot;&amp;&lt;"" />", r.ReadOuterXml())
         Assert.Equal("", r.ReadInnerXml())
     End Sub
 
@@ -78,6 +79,8 @@ Public Class XmlCsvReaderTests
         Assert.Equal("30", r("age"))
         Assert.Equal("ann", r.GetAttribute(0))
         Assert.Equal("30", r.GetAttribute("age"))
+        Assert.Null(r.GetAttribute("city"))
+        Assert.Null(r("city"))
         Assert.Equal(XmlNodeType.Element, r.NodeType)
         Assert.Equal("row", r.Name)
     End Sub
@@ -100,7 +103,9 @@ Public Class XmlCsvReaderTests
         Assert.Equal(XmlNodeType.Text, r.NodeType)
         Assert.Equal("30", r.Value)
         Assert.True(r.MoveToElement())
-        Assert.Equal("Element row@1", $"{r.NodeType} {r.Name}@{r.Depth}")
+        Assert.Equal("Element row@1 ", $"{r.NodeType} {r.Name}@{r.Depth} {r.Value}")
+        Assert.False(r.MoveToElement())
+        Assert.Equal("row", r.Name)
         Assert.Equal("/row@1 /csv@0", Nodes(r))
     End Sub
 
