@@ -122,7 +122,7 @@ Public Class XmlCsvReader
 
     Default Public Overrides ReadOnly Property Item(ByVal i As Integer) As String
         Get
-            Return m_tokenValues.Item(i).ToString
+            Return m_tokenValues.Item(i)
         End Get
     End Property
 
@@ -219,13 +219,10 @@ Public Class XmlCsvReader
     Public Overrides Function Read() As Boolean
         If m_readState = System.Xml.ReadState.Initial Then
 
-            Dim line As String
-
             ' The header line is consumed before the root node is emitted, so it never appears
             ' as a data row.
             If m_hasColumnHeaders Then
-                line = m_fileStream.ReadLine
-                m_headerValues = If(line, "").Split(New Char() {","c})
+                m_headerValues = If(m_fileStream.ReadLine, "").Split(New Char() {","c})
             End If
 
             SetupRootNode()
@@ -272,7 +269,7 @@ Public Class XmlCsvReader
                 If Me.m_hasColumnHeaders AndAlso i < m_headerValues.Length Then
                     ' Column names come from the header fields by position. Column i takes
                     ' header field i; fields past the header's end take the generated name.
-                    idxName = m_headerValues(i).ToString
+                    idxName = m_headerValues(i)
                 Else
                     ' Create column name
                     idxName = Me.CsvColumnPrefix & i.ToString
@@ -342,7 +339,7 @@ Public Class XmlCsvReader
         m_nodeType = XmlNodeType.Attribute
 
         m_name = m_tokenValues.Keys(m_currentAttributeIndex)
-        m_value = m_tokenValues.Item(m_currentAttributeIndex).ToString
+        m_value = m_tokenValues.Item(m_currentAttributeIndex)
     End Sub
 
     Public Overrides Sub Close()
@@ -383,7 +380,7 @@ Public Class XmlCsvReader
     End Function
 
     Public Overrides Function GetAttribute(ByVal i As Integer) As String
-        Return Me.m_tokenValues.Item(i).ToString
+        Return Me.m_tokenValues.Item(i)
     End Function
 
     Public Overrides Function GetAttribute(ByVal name As String) As String
@@ -397,7 +394,7 @@ Public Class XmlCsvReader
 
     Public Overrides Function MoveToAttribute(ByVal name As String) As Boolean
         For attIndex As Integer = 0 To AttributeCount - 1
-            If Me.m_tokenValues.Keys.Item(attIndex).ToString = name Then
+            If Me.m_tokenValues.Keys.Item(attIndex) = name Then
                 Me.m_currentAttributeIndex = attIndex
                 Me.SetupAttribute()
                 Return True
@@ -431,17 +428,17 @@ Public Class XmlCsvReader
         If m_readState = System.Xml.ReadState.Interactive Then
             ' Builds the current row as a self-closing element from the parsed fields. Fields
             ' a and b without headers give <row col0="a" col1="b" />.
-            Dim result As New Text.StringBuilder("")
+            Dim result As New Text.StringBuilder
             result.Append("<")
             result.Append(CsvRowName)
             result.Append(" ")
-            For Each att As Object In Me.m_tokenValues
+            For Each att As String In Me.m_tokenValues
                 result.Append(att)
                 result.Append("=")
                 result.Append(QuoteChar)
                 ' The value is looked up by key, so a merged duplicate key appears as one
                 ' attribute.
-                result.Append(Security.SecurityElement.Escape(Me.m_tokenValues.Item(att.ToString).ToString))
+                result.Append(Security.SecurityElement.Escape(Me.m_tokenValues.Item(att)))
                 result.Append(QuoteChar)
                 result.Append(" ")
             Next
