@@ -233,7 +233,7 @@ Public Class XmlCsvReader
 
         ElseIf m_readState = System.Xml.ReadState.Interactive Then
 
-            Dim i As Integer : Dim linetokens() As String : Dim idxName As String
+            Dim i As Integer : Dim linetokens() As String : Dim columnName As String
             ' A row's Element is always followed by its own EndElement on the next call,
             ' because IsEmptyElement is False and consumers expect a closing node. For a
             ' two-line file without headers the nodes are: csv, row, /row, row, /row, /csv,
@@ -265,20 +265,19 @@ Public Class XmlCsvReader
             linetokens = m_currentLine.Split(New Char() {","c})
             For i = 0 To linetokens.Length - 1
 
-                idxName = ""
                 If Me.m_hasColumnHeaders AndAlso i < m_headerValues.Length Then
                     ' Column names come from the header fields by position. Column i takes
                     ' header field i; fields past the header's end take the generated name.
-                    idxName = m_headerValues(i)
+                    columnName = m_headerValues(i)
                 Else
                     ' Create column name
-                    idxName = Me.CsvColumnPrefix & i.ToString
+                    columnName = Me.CsvColumnPrefix & i.ToString
                 End If
 
                 ' NameValueCollection merges values under a repeated key, so duplicate header
                 ' names give one attribute with comma-joined values. Headers "a,a" and line
                 ' "1,2" yield a single attribute a = "1,2" and AttributeCount 1.
-                Me.m_tokenValues.Add(idxName, linetokens(i))
+                Me.m_tokenValues.Add(columnName, linetokens(i))
             Next
 
             SetupElement()
